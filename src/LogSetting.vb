@@ -56,6 +56,10 @@ Public Class LogSetting
             RegKey = Registry.LocalMachine
             regSubKey = RegKey.OpenSubKey("SOFTWARE\WellaNor\Email2EventLog", True)
 
+            If regSubKey Is Nothing Then
+                regSubKey = RegKey.CreateSubKey("SOFTWARE\WellaNor\Email2EventLog")
+            End If
+
             'Check if LogToFile is set to "true" if so, we log to a file also
             If LCase(regSubKey.GetValue("LogToFile")) = "true" Then
                 WriteToFilelog(Logtext)
