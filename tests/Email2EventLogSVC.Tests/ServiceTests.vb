@@ -49,16 +49,16 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub InstallAndUninstallRunProjectInstaller()
-        For Each Step_ In {"", "/u "}
+        For Each Switch In {"", "/u "}
             ' installutil reads an argument that starts with / as an option, so the exe goes by its name
-            Dim Info As New ProcessStartInfo("mono", "/usr/lib/mono/4.5/installutil.exe " & Step_ & IO.Path.GetFileName(MonoHost.Exe)) With {
+            Dim Info As New ProcessStartInfo("mono", "/usr/lib/mono/4.5/installutil.exe " & Switch & IO.Path.GetFileName(MonoHost.Exe)) With {
                 .UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = IO.Path.GetDirectoryName(MonoHost.Exe)}
             Using Installer As Process = Process.Start(Info)
                 Dim Output As String = Installer.StandardOutput.ReadToEnd()
                 Installer.WaitForExit()
                 Assert.Equal(0, Installer.ExitCode)
                 ' Each installer that ProjectInstaller adds runs its steps
-                Assert.Contains(If(Step_ = "", "OnAfterInstall", "OnAfterUninstall"), Output)
+                Assert.Contains(If(Switch = "", "OnAfterInstall", "OnAfterUninstall"), Output)
             End Using
         Next
     End Sub
