@@ -40,10 +40,11 @@ static const char *match(const char *p, const char *name, int section)
     return p + 1;
 }
 
+/* The start of the next line, or the end of the text. */
 static const char *next_line(const char *p)
 {
-    p = strchr(p, '\n');
-    return p ? p + 1 : NULL;
+    const char *n = strchr(p, '\n');
+    return n ? n + 1 : p + strlen(p);
 }
 
 /* Finds key in section. Gives the start of the key's line (or NULL) in *line, and where a new
@@ -53,15 +54,15 @@ static void find(const char *text, const char *section, const char *key, const c
     const char *p = text, *q;
     int inside = 0;
     *line = *end = NULL;
-    for (; p && *p; p = next_line(p)) {
+    for (; *p; p = next_line(p)) {
         for (q = p; *q == ' ' || *q == '\t'; q++);
         if (*q == '[') {
             if (inside) return;
             inside = match(p, section, 1) != NULL;
-            if (inside) *end = next_line(p) ? next_line(p) : p + strlen(p);
+            if (inside) *end = next_line(p);
         } else if (inside) {
             if (!*line && match(p, key, 0)) *line = p;
-            if (*q != '\r' && *q != '\n' && *q) *end = next_line(p) ? next_line(p) : p + strlen(p);
+            if (*q != '\r' && *q != '\n' && *q) *end = next_line(p);
         }
     }
 }
@@ -69,7 +70,7 @@ static void find(const char *text, const char *section, const char *key, const c
 int WritePrivateProfileStringW(const char *section, const char *key, const char *value, const char *path)
 {
     char *text = read_all(path);
-    const char *line, *end, *rest;
+    const char *line, *end;
     FILE *f;
     find(text, section, key, &line, &end);
     f = fopen(path, "wb");
@@ -78,9 +79,8 @@ int WritePrivateProfileStringW(const char *section, const char *key, const char 
         return 0;
     }
     if (line) {
-        rest = next_line(line);
         fwrite(text, 1, line - text, f);
-        fprintf(f, "%s=%s\n%s", key, value, rest ? rest : "");
+        fprintf(f, "%s=%s\n%s", key, value, next_line(line));
     } else if (end) {
         fwrite(text, 1, end - text, f);
         if (end > text && end[-1] != '\n') fputc('\n', f);
