@@ -43,7 +43,8 @@ Public Class LogSetting
             ' rather than overwrites.
             My.Computer.FileSystem.WriteAllText(".\Email2EventLog.log", Now & " - " & Logtext & vbCrLf, True)
         Catch ex As Exception
-            WriteToEventlog(EventLogEntryType.Error, "ERROR: " & ex.ToString)
+            ' Straight to the event log: WriteToEventlog would mirror the error into this file again
+            EventLog.WriteEntry("Email2EventLog", "ERROR: " & ex.ToString, EventLogEntryType.Error)
         End Try
     End Function
 
@@ -70,9 +71,11 @@ Public Class LogSetting
             ' Source must be set before WriteEntry. The event ID comes from the registry, 12345
             ' when unset.
             log.WriteEntry(Logtext, Severity, regSubKey.GetValue("EventID", "12345"))
+            log.Close()
 
         Catch ex As Exception
-            WriteToEventlog(EventLogEntryType.Error, "ERROR: " & ex.ToString)
+            ' Straight to the event log: calling WriteToEventlog again would fail the same way
+            EventLog.WriteEntry("Email2EventLog", "ERROR: " & ex.ToString, EventLogEntryType.Error)
         End Try
     End Function
 

@@ -10,9 +10,10 @@ Public Class POP3
     Dim strNumMains(2) As String
     Dim intNoEmails As Integer
 
-    Public Sub POPConnect(ByVal strServer As String,
+    ' True once the server has accepted the login; False after an error, which POPErrors reports.
+    Public Function POPConnect(ByVal strServer As String,
                           ByVal strUserName As String,
-                          ByVal strPassword As String)
+                          ByVal strPassword As String) As Boolean
         Try
             ' Determines if the connection succed etc..
             TCP = New TcpClient()
@@ -21,23 +22,30 @@ Public Class POP3
             inStream = New StreamReader(POP3Stream)
             If Not WaitFor("+OK") Then
                 POPErrors("Unexpected Response from mail server when connecting" & vbNewLine & strDataIn)
+                Exit Function
             End If
             SendData("USER " & strUserName)
 
             If Not WaitFor("+OK") Then
                 POPErrors("Unexpected Response from mail server when sending user" & vbNewLine & strDataIn)
+                Exit Function
             End If
 
             SendData("PASS " & strPassword)
 
             If Not WaitFor("+OK") Then
                 POPErrors("Unexpected Response from mail server when sending Password" & vbNewLine & strDataIn)
+                Exit Function
             End If
+            POPConnect = True
         Catch ex As Exception
             ' Handles any errors that may have occured in trying to connect.
-            MsgBox(ex.Message)
+            POPErrors(ex.Message)
+        Finally
+            ' A session that is not logged in is closed here, as the caller asks no more of it
+            If Not POPConnect Then TCP.Close()
         End Try
-    End Sub
+    End Function
 
     Public Function GetMailStat() As Integer
         Try
@@ -59,7 +67,7 @@ Public Class POP3
             intNoEmails = CInt(strNumMains(1))
 
         Catch ex As Exception
-            MsgBox("Unexpected Error when getting number of emails:" & vbNewLine & ex.Message)
+            POPErrors("Unexpected Error when getting number of emails:" & vbNewLine & ex.Message)
             GetMailStat = 0
             intNoEmails = 0
         End Try
@@ -67,10 +75,8 @@ Public Class POP3
 
     Public Function POPErrors(ByVal strMsg As String)
 
-        ' Not sure how I will use Errors yet.. need to experiment.
-        ' This may just be for debuging, and the Try.. catch used
-        ' for a more elaborate error handler.
-        MsgBox("POP3 ERROR - " & vbNewLine & strMsg, vbCritical)
+        ' Errors go to the event log: a service has no desktop to show a message box on.
+        LogSetting.WriteToEventlog(EventLogEntryType.Error, "POP3 ERROR - " & vbNewLine & strMsg)
 
     End Function
 
@@ -91,7 +97,7 @@ Public Class POP3
         Dim strCurrentLine As String
 
         Try
-            SendData("RETR " & Str(intNum))
+            SendData("RETR " & intNum)
             If Not WaitFor("+OK") Then
                 POPErrors("Unexpected Response from mail server getting email body" & vbNewLine & strDataIn)
                 Return "No Email was Retrived"
@@ -99,6 +105,8 @@ Public Class POP3
             ' Keeps reading the lines until it finds the . count
             strCurrentLine = inStream.ReadLine
             Do Until strCurrentLine = "."
+                ' Nothing: the connection closed before the end of the mail
+                If strCurrentLine Is Nothing Then Throw New EndOfStreamException()
                 ' Builds the string of what is being received
                 ' Vbnewline is used to make it easier to process later.
                 strTemp &= strCurrentLine & vbNewLine
@@ -115,12 +123,12 @@ Public Class POP3
         ' Mailbox is not changed untill the QUIT command is given to the server
         ' So this routine just makes the server "flag" messages for deleteion.
         Try
-            SendData("DELE " & Str(intMailItem))
+            SendData("DELE " & intMailItem)
             If Not WaitFor("+OK") Then
                 POPErrors("Unexpected Response Marking email for deletion" & vbNewLine & strDataIn)
             End If
         Catch ex As Exception
-            MsgBox(ex.Message)
+            POPErrors(ex.Message)
         End Try
     End Function
 
@@ -130,7 +138,10 @@ Public Class POP3
             inStream.Close()
             POP3Stream.Close()
         Catch ex As Exception
-            MsgBox(ex.Message)
+            POPErrors(ex.Message)
+        Finally
+            ' Closes the socket also when QUIT could not be sent
+            TCP.Close()
         End Try
     End Function
 

@@ -128,7 +128,10 @@ Public Class Service1
             Dim DebugText As String = Now() & " - Timer has ticked."
             My.Computer.FileSystem.WriteAllText(".\Email2EventLog.log", DebugText, True)
         End If
-        CheckEmail()
+        ' One check at a time: a tick that comes while a check still runs waits for its end
+        SyncLock Me
+            CheckEmail()
+        End SyncLock
     End Sub
 
     Private Sub CheckEmail()
@@ -173,43 +176,48 @@ Public Class Service1
         Else
             myPOP3 = New POP3
             myMsg = New EmailMessage
-            myPOP3.POPConnect(_ServerToUse, _UsernameToUse, _PasswordToUse)
-            intNumber = myPOP3.GetMailStat()
-            If intNumber > 0 Then
-                If Debug = True Then
-                    LogSetting.WriteToFilelog(Now() & " - Starting to process " & intNumber & " emails")
-                End If
-                For i = 1 To intNumber
-                    MailDone = False
-                    ' Grabs each message in turn ' We start from 1 as there are no Zero based messages
-                    ' in pop3
-                    strThisMail = myPOP3.GetMailMessage(i)
-                    ' Parse the whole email into the parts.
-                    strFromQ = myMsg.ParseEmail(strThisMail, "From:")
-                    strSubjectQ = myMsg.ParseEmail(strThisMail, "Subject:")
-                    strToQ = myMsg.ParseEmail(strThisMail, "To:")
-                    strBodyQ = myMsg.ParseBody
-                    ' Logic around which scan to apply
-                    MyRegistry = Microsoft.Win32.Registry.LocalMachine
-                    MyRegistrySoftware = MyRegistry.OpenSubKey(PathOfKey, True)
-                    If MyRegistrySoftware Is Nothing Then
-                        MyRegistrySoftware = MyRegistry.CreateSubKey(PathOfKey)
+            If myPOP3.POPConnect(_ServerToUse, _UsernameToUse, _PasswordToUse) Then
+                Try
+                    intNumber = myPOP3.GetMailStat()
+                    If intNumber > 0 Then
+                        If Debug = True Then
+                            LogSetting.WriteToFilelog(Now() & " - Starting to process " & intNumber & " emails")
+                        End If
+                        For i = 1 To intNumber
+                            MailDone = False
+                            ' Grabs each message in turn ' We start from 1 as there are no Zero based messages
+                            ' in pop3
+                            strThisMail = myPOP3.GetMailMessage(i)
+                            ' Parse the whole email into the parts.
+                            strFromQ = myMsg.ParseEmail(strThisMail, "From:")
+                            strSubjectQ = myMsg.ParseEmail(strThisMail, "Subject:")
+                            strToQ = myMsg.ParseEmail(strThisMail, "To:")
+                            strBodyQ = myMsg.ParseBody
+                            ' Logic around which scan to apply
+                            MyRegistry = Microsoft.Win32.Registry.LocalMachine
+                            MyRegistrySoftware = MyRegistry.OpenSubKey(PathOfKey, True)
+                            If MyRegistrySoftware Is Nothing Then
+                                MyRegistrySoftware = MyRegistry.CreateSubKey(PathOfKey)
+                            End If
+                            If MyRegistrySoftware.GetValue("Emailbody", "False") Then CheckContent(strSubjectQ, strBodyQ)
+                            If MyRegistrySoftware.GetValue("EmailSubject", "False") Then CheckSubject(strSubjectQ, strBodyQ)
+                            ' Log when to delete emails from inbox 
+                            If MailDone = True Then
+                                ' Delete the message
+                                myPOP3.MarkForDelete(i)
+                                ' Log debug data to EventLog
+                                If LCase(MyRegistrySoftware.GetValue("EmailDeleteInLog", "False")) = "true" Then LogSetting.WriteToEventlog(EventLogEntryType.Information, strSubjectQ & " has been processed and is deleted.")
+                            End If
+                            If Debug = True Then
+                                LogSetting.WriteToFilelog(Now() & " - Finished to process EMail: " & i)
+                            End If
+                        Next
                     End If
-                    If MyRegistrySoftware.GetValue("Emailbody", "False") Then CheckContent(strSubjectQ, strBodyQ)
-                    If MyRegistrySoftware.GetValue("EmailSubject", "False") Then CheckSubject(strSubjectQ, strBodyQ)
-                    ' Log when to delete emails from inbox 
-                    If MailDone = True Then
-                        ' Delete the message
-                        myPOP3.MarkForDelete(i)
-                        ' Log debug data to EventLog
-                        If LCase(MyRegistrySoftware.GetValue("EmailDeleteInLog", "False")) = "true" Then LogSetting.WriteToEventlog(EventLogEntryType.Information, strSubjectQ & " has been processed and is deleted.")
-                    End If
-                    If Debug = True Then
-                        LogSetting.WriteToFilelog(Now() & " - Finished to process EMail: " & i)
-                    End If
-                Next
+                Finally
+                    ' Also after an error, so that QUIT commits the deletes marked so far
+                    myPOP3.CloseConn()
+                End Try
             End If
-            myPOP3.CloseConn()
         End If
     End Sub
 
@@ -270,6 +278,10 @@ Public Class Service1
 
         'reset variables
         intCount = 0
+        ' One row for each word of the three lists
+        ReDim LookFor(MyRegistrySoftware.GetValue("ErrorLookFor", "Error").Split(",").Length +
+                      MyRegistrySoftware.GetValue("WarningLookFor", "Warning").Split(",").Length +
+                      MyRegistrySoftware.GetValue("InformationLookFor", "Ok").Split(",").Length - 1, 1)
 
         ' Gather error lookfor
         For Each strAdd In MyRegistrySoftware.GetValue("ErrorLookFor", "Error").Split(",")

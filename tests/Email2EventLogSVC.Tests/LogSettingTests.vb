@@ -15,6 +15,24 @@ Public Class LogSettingTests
         LogSetting.WriteToEventlog(EventLogEntryType.Error, "Second entry")
         Assert.StartsWith("InstanceID: 777" & vbLf & "EntryType: 1", MonoHost.Entries().Last())
         Assert.DoesNotContain("Second entry", File.ReadAllText("Email2EventLog.log"))
+
+        ' A log file that can't be written (a folder of its name) and an event ID out of range:
+        ' each failure gives one error entry instead of the same failing call again
+        Dim Folder As String = Path.Combine(MonoHost.Scratch, "unwritable")
+        Directory.CreateDirectory(Path.Combine(Folder, "Email2EventLog.log"))
+        Dim Before As Integer = MonoHost.Entries().Count
+        Dim WorkingFolder As String = Environment.CurrentDirectory
+        MonoHost.ResetRegistry("LogToFile", "true", "EventID", "70000")
+        Try
+            Environment.CurrentDirectory = Folder
+            LogSetting.WriteToEventlog(EventLogEntryType.Warning, "Third entry")
+        Finally
+            Environment.CurrentDirectory = WorkingFolder
+        End Try
+        Dim Errors As List(Of String) = MonoHost.Entries().Skip(Before).ToList()
+        Assert.Equal(2, Errors.Count)
+        Assert.All(Errors, Sub(e) Assert.Contains("EntryType: 1" & vbLf & "Source: Email2EventLog", e))
+        Assert.Contains("ArgumentException", Errors(1))
     End Sub
 
     <Fact>

@@ -48,6 +48,17 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub RejectedLoginIsLoggedAndEndsTheCheck()
+        Dim Run = MonoHost.RunService(New Dictionary(Of String, String) From {{"Emailuserpassword", "wrong"}, {"EmailSubject", "True"}},
+            Mail("Error", "Matches, but is never read."))
+
+        Assert.True(HasEntry(Run, 1, "POP3 ERROR", "when sending Password"))
+        ' Nothing more is asked of a session that is not logged in
+        Assert.DoesNotContain(Run.Entries, Function(e) e.Contains("Getting No of Messages"))
+        Assert.Single(Run.MailsLeft)
+    End Sub
+
+    <Fact>
     Public Sub InstallAndUninstallRunProjectInstaller()
         For Each Switch In {"", "/u "}
             ' installutil reads an argument that starts with / as an option, so the exe goes by its name
