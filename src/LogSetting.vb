@@ -25,10 +25,10 @@ Public Class LogSetting
             ' Only "true", in any letter case, turns debug on. Any other value leaves
             ' Service1.Debug as it was, so it is never turned off here.
             If LCase(regSubKey.GetValue("CheckDebug")) = "true" Then
-                Service1.Debug = CBool("true")
+                Service1.Debug = True
             End If
 
-            If Service1.Debug = CBool("true") Then
+            If Service1.Debug = True Then
                 WriteToEventlog(EventLogEntryType.Information, "Debug mode is set to: " & UCase(Service1.Debug))
             End If
 
@@ -99,22 +99,21 @@ Public Class LogSetting
     End Function
 
     ''' <summary>
-    ''' Returns the text "true" or "false". If an exception occurs first, it keeps CStr(False),
-    ''' which is "False".
+    ''' Returns the text "true" or "false". If an exception occurs first, it keeps "False".
     ''' </summary>
     Public Shared Function CheckDebug() As String
         Dim RegKey As RegistryKey
         Dim regSubKey As RegistryKey
-        CheckDebug = CStr(False)
+        CheckDebug = "False"
 
         Try
             RegKey = Registry.LocalMachine
             regSubKey = RegKey.OpenSubKey("SOFTWARE\WellaNor\Email2EventLog", True)
 
             If LCase(regSubKey.GetValue("CheckDebug")) = "true" Then
-                CheckDebug = CStr("true")
+                CheckDebug = "true"
             Else
-                CheckDebug = CStr("false")
+                CheckDebug = "false"
             End If
 
             WriteToEventlog(EventLogEntryType.Information, "Debug mode is set to: " & UCase(CheckDebug))

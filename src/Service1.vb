@@ -97,7 +97,7 @@ Public Class Service1
         Read_LookFor()
 
         AddHandler Timer.Elapsed, New System.Timers.ElapsedEventHandler(AddressOf Timer_Tick)
-        Timer.Interval = Int(TimerInterval * 1000)
+        Timer.Interval = TimerInterval * 1000
         Timer.Enabled = True
         If Debug = True Then
             strNotify = Now() & " - TimerInterval: " & Timer.Interval.ToString
@@ -234,7 +234,7 @@ Public Class Service1
 
         ' Check the LookFor array contents against current email
         For i = 0 To LookForNr - 1
-            If BodyText.Contains(LCase(LookFor(i, 0).ToString)) = True Then
+            If BodyText.Contains(LCase(LookFor(i, 0))) = True Then
                 LogSetting.WriteToEventlog(LookFor(i, 1), strEvent)
                 MailDone = True
             End If
@@ -253,7 +253,7 @@ Public Class Service1
 
         ' Check the LookFor array contents against current email
         For i = 0 To LookForNr - 1
-            If SubjectText.Contains(LCase(LookFor(i, 0).ToString)) = True Then
+            If SubjectText.Contains(LCase(LookFor(i, 0))) = True Then
                 LogSetting.WriteToEventlog(LookFor(i, 1), strEvent)
                 MailDone = True
             End If
@@ -285,19 +285,19 @@ Public Class Service1
 
         ' Gather error lookfor
         For Each strAdd In MyRegistrySoftware.GetValue("ErrorLookFor", "Error").Split(",")
-            LookFor(intCount, 0) = strAdd.ToString
+            LookFor(intCount, 0) = strAdd
             LookFor(intCount, 1) = MyRegistrySoftware.GetValue("ErrorEventLogEntryType", "1")
             intCount += 1
         Next
         ' Gather warning lookfor
         For Each strAdd In MyRegistrySoftware.GetValue("WarningLookFor", "Warning").Split(",")
-            LookFor(intCount, 0) = strAdd.ToString
+            LookFor(intCount, 0) = strAdd
             LookFor(intCount, 1) = MyRegistrySoftware.GetValue("WarningEventLogEntryType", "2")
             intCount += 1
         Next
         ' Gather Information LookFor
         For Each strAdd In MyRegistrySoftware.GetValue("InformationLookFor", "Ok").Split(",")
-            LookFor(intCount, 0) = strAdd.ToString
+            LookFor(intCount, 0) = strAdd
             LookFor(intCount, 1) = MyRegistrySoftware.GetValue("InformationEventLogEntryType", "4")
             intCount += 1
         Next
