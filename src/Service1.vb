@@ -76,7 +76,6 @@ Public Class Service1
         Dim MyRegistry As Microsoft.Win32.RegistryKey
         Dim MyRegistrySoftware As Microsoft.Win32.RegistryKey
         Dim PathOfKey As String = "SOFTWARE\WellaNor\Email2EventLog"
-        Dim strNotify As String
         ' Read from Registry
         MyRegistry = Microsoft.Win32.Registry.LocalMachine
         MyRegistrySoftware = MyRegistry.OpenSubKey(PathOfKey, True)
@@ -100,8 +99,7 @@ Public Class Service1
         Timer.Interval = TimerInterval * 1000
         Timer.Enabled = True
         If Debug = True Then
-            strNotify = Now() & " - TimerInterval: " & Timer.Interval.ToString
-            LogSetting.WriteToFilelog(strNotify)
+            LogSetting.WriteToFilelog(Now() & " - TimerInterval: " & Timer.Interval.ToString)
         End If
 
         LogSetting.WriteToEventlog(EventLogEntryType.Information, "Email2EventLog version:  " & My.Application.Info.Version.ToString & vbNewLine & _
@@ -125,8 +123,7 @@ Public Class Service1
         If Debug = True Then
             LogSetting.WriteToEventlog(EventLogEntryType.Information, "DEBUG: Timer Tick has been executed....")
             ' Log debug data to file
-            Dim DebugText As String = Now() & " - Timer has ticked."
-            My.Computer.FileSystem.WriteAllText(".\Email2EventLog.log", DebugText, True)
+            My.Computer.FileSystem.WriteAllText(".\Email2EventLog.log", Now() & " - Timer has ticked.", True)
         End If
         ' One check at a time: a tick that comes while a check still runs waits for its end
         SyncLock Me
@@ -144,39 +141,30 @@ Public Class Service1
         Dim i As Integer
         Dim strThisMail As String
         Dim intNumber As Integer
-        Dim _ServerToUse As String
-        Dim _UsernameToUse As String
-        Dim _PasswordToUse As String
-        Dim strNotify As String
         Dim MyRegistry As Microsoft.Win32.RegistryKey
         Dim MyRegistrySoftware As Microsoft.Win32.RegistryKey
         Dim PathOfKey As String = "SOFTWARE\WellaNor\Email2EventLog"
 
         If Debug = True Then
-            strNotify = Now() & " - CheckEmail is called"
-            LogSetting.WriteToFilelog(strNotify)
+            LogSetting.WriteToFilelog(Now() & " - CheckEmail is called")
         End If
 
-        ' Set to readfromregistry
-        _ServerToUse = EmailServer
-        _UsernameToUse = EmailUserName
-        _PasswordToUse = EmailUserPassword
-        If _ServerToUse = "" Then
+        If EmailServer = "" Then
             If Debug = True Then
                 LogSetting.WriteToFilelog(Now() & "No Mail server specified!")
             End If
-        ElseIf _UsernameToUse = "" Then
+        ElseIf EmailUserName = "" Then
             If Debug = True Then
                 LogSetting.WriteToFilelog(Now() & "No Username specified!")
             End If
-        ElseIf _PasswordToUse = "" Then
+        ElseIf EmailUserPassword = "" Then
             If Debug = True Then
                 LogSetting.WriteToFilelog(Now() & "No Password Specified!")
             End If
         Else
             myPOP3 = New POP3
             myMsg = New EmailMessage
-            If myPOP3.POPConnect(_ServerToUse, _UsernameToUse, _PasswordToUse) Then
+            If myPOP3.POPConnect(EmailServer, EmailUserName, EmailUserPassword) Then
                 Try
                     intNumber = myPOP3.GetMailStat()
                     If intNumber > 0 Then

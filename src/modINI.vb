@@ -3,8 +3,7 @@ Module modINI
     Private Declare Unicode Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringW" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
 
     Public Sub writeIni(ByVal iniFileName As String, ByVal Section As String, ByVal ParamName As String, ByVal ParamVal As String)
-        Dim RetVal As Integer
-        RetVal = WritePrivateProfileString(Section, ParamName, ParamVal, iniFileName)
+        WritePrivateProfileString(Section, ParamName, ParamVal, iniFileName)
     End Sub
 
     Public Function ReadIni(ByVal IniFileName As String, ByVal Section As String, ByVal ParamName As String, ByVal ParamDefault As String) As String
