@@ -19,7 +19,8 @@ Public Class ServiceTests
         Assert.True(HasEntry(Run, 1, "Disk Error on server1", "Message: The disk failed."))
         Assert.True(HasEntry(Run, 2, "Warning: low space", "Message: Ten percent left."))
         Assert.True(HasEntry(Run, 4, "Disk Error on server1 has been processed and is deleted."))
-        Assert.Contains("Email2EventLog service has been stopped.", Run.Entries.Last())
+        ' Not always the last entry: a tick already under way when the service stops may log after it
+        Assert.Contains(Run.Entries, Function(e) e.Contains("Email2EventLog service has been stopped."))
         Assert.Contains("Subject: Hello", Assert.Single(Run.MailsLeft))
     End Sub
 
