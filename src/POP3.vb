@@ -7,7 +7,7 @@ Public Class POP3
     Private POP3Stream As Stream
     Private inStream As StreamReader
     Private strDataIn As String
-    Dim strNumMains(2) As String
+    Dim strNumMails(2) As String
     Dim intNoEmails As Integer
 
     ' True once the server has accepted the login; False after an error, which POPErrors reports.
@@ -60,11 +60,11 @@ Public Class POP3
                 Exit Function
             End If
             'Returns a STRING that contains the number of emails
-            'This is stored in the array strNumMains
-            strNumMains = Split(strDataIn)
+            'This is stored in the array strNumMails
+            strNumMails = Split(strDataIn)
 
-            GetMailStat = CInt(strNumMains(1))
-            intNoEmails = CInt(strNumMains(1))
+            GetMailStat = CInt(strNumMails(1))
+            intNoEmails = CInt(strNumMails(1))
 
         Catch ex As Exception
             POPErrors("Unexpected Error when getting number of emails:" & vbNewLine & ex.Message)
